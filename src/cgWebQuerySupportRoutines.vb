@@ -156,4 +156,65 @@ Public Module cgWebQuerySupportRoutines
         End If
 
     End Function
+
+    Public Sub cgWebQuerySessionVariables(ByVal Page As Page, ByVal Server As String, ByVal Database As String, _
+                                          ByVal Table As String, ByVal ShowTables As Boolean, ByVal ShowViews As Boolean, _
+                                          ByVal View As String, ByVal Title As String, ByVal HomeLink As String, ByVal HelpLink As String)
+        ' This subroutine keeps the start settings in the Session for the query page.
+        Page.Session("Server") = Server
+        Page.Session("Database") = Database
+        Page.Session("Table") = Table
+        Page.Session("ShowTables") = ShowTables
+        Page.Session("ShowViews") = ShowViews
+        Page.Session("View") = View
+        Page.Session("Title") = Title
+        Page.Session("HomeLink") = HomeLink
+        Page.Session("HelpLink") = HelpLink
+    End Sub
+
+    Public Function cgWebQueryGetSystemHelpFile(ByVal Page As Page) As DataTable
+        ' This function Returns the System Help list: a prompt, then each help page named in Web.config.
+        Dim dt As New DataTable
+        Dim HelpFile As String
+
+        dt.Columns.Add("Text")
+        dt.Columns.Add("Value")
+        dt.Rows.Add("--System Help--", "")
+        For Each HelpFile In ConfigurationSettings.AppSettings("cgQuerySystemHelp").Split(CType(",", Char))
+            dt.Rows.Add(Path.GetFileNameWithoutExtension(HelpFile), HelpFile)
+        Next
+
+        Return dt
+    End Function
+
+    Public Sub cgWebQueryOpenHelpInNewWindow(ByVal Page As Page, ByVal WindowName As String, ByVal Url As String)
+        ' This subroutine opens the Url in the browser window named WindowName when the page loads.
+        Page.ClientScript.RegisterStartupScript(GetType(cgWebQuerySupportRoutines), WindowName, _
+            "window.open(" & System.Web.HttpUtility.JavaScriptStringEncode(Url, True) & "," & _
+            System.Web.HttpUtility.JavaScriptStringEncode(WindowName, True) & ");", True)
+    End Sub
+
+    Public Sub cgWebQueryBindDataGridToDataTable(ByVal DataGrid As DataGrid, ByVal dt As DataTable)
+        ' This subroutine binds the DataGrid to the DataTable; Nothing leaves it empty.
+        DataGrid.DataSource = dt
+        DataGrid.DataBind()
+    End Sub
+
+    Public Function cgWebQueryGetDataTableFromSqlText(ByVal SQL As String, ByVal Connection As Object, _
+                                                      ByVal Session As System.Web.SessionState.HttpSessionState, ByVal PersistDataTable As Boolean) As DataTable
+        ' This function Returns the rows of the SQL run on an OleDbConnection or a SqlConnection.
+        Dim dt As New DataTable
+        Dim Command As IDbCommand = CType(Connection, IDbConnection).CreateCommand()
+
+        Command.CommandText = SQL
+        Connection.Open()
+        dt.Load(Command.ExecuteReader(CommandBehavior.CloseConnection))
+
+        Return dt
+    End Function
+
+    Public Sub cgWebQueryWebMsgBox(ByVal Page As Page, ByVal Message As String)
+        ' This subroutine shows the Message in the browser's alert box.
+        WebMsgBox(Page, Message)
+    End Sub
 End Module
