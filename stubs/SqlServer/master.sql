@@ -1,0 +1,1 @@
+-- master holds no tables of its own; the stand-in gives every database sysdatabases and sysobjects.
