@@ -75,10 +75,11 @@ Public Class cgWebQuery
             maxRecordsToRetrieve = 500
             txtMaxRecordsToReturn.Text = maxRecordsToRetrieve
 
-            If (Request.QueryString("Database") <> "") Then
+            strDataBase = IIf(Request.QueryString("Database") <> "", Request.QueryString("Database"), Session("Database"))
+            If (strDataBase <> "") Then
                 ddlDatabaseList.SelectedIndex = _
                 ddlDatabaseList.Items.IndexOf _
-                (ddlDatabaseList.Items.FindByText(Request.QueryString("Database")))
+                (ddlDatabaseList.Items.FindByText(strDataBase))
 
                 ddlDatabaseList_SelectedIndexChanged(sender, e)
             End If
@@ -1001,7 +1002,7 @@ Public Class cgWebQuery
 
             Session("dscgExcel") = Dscg
 
-            Response.Redirect("cgExcel.aspx")
+            Response.Redirect("cgWebQueryExcel.aspx")
 
         End If
 
