@@ -34,7 +34,7 @@ Public Module cgWebQuerySupportRoutines
         ' Read the Custom Views from the XML file if it exists.
         If File.Exists(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews")) Then
             ds.Tables(0).TableName = "View"
-            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.ReadSchema)
+            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.InferSchema)
             For Each dr In ds.Tables(0).Rows
                 If ds.Tables(0).Columns.Contains("Database") Then
                     If dr("Database").ToString = Database Or dr("Database").ToString.Trim = "" Then
@@ -81,7 +81,7 @@ Public Module cgWebQuerySupportRoutines
 
         ' Read the Custom Views from the XML file if it exists.
         If File.Exists(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews")) Then
-            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.ReadSchema)
+            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.InferSchema)
             Page.Session("dsXML") = ds
             For Each dr In ds.Tables(0).Rows
                 If dr("Name").ToString = View Then
@@ -110,7 +110,7 @@ Public Module cgWebQuerySupportRoutines
             ds.Tables.Add(dt)
 
             ds.Tables(0).TableName = "View"
-            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.ReadSchema)
+            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.InferSchema)
             For Each dr In ds.Tables(0).Rows
                 If ds.Tables(0).Columns.Contains("Link") Then
                     If dr("Name").ToString = View Then
@@ -141,7 +141,7 @@ Public Module cgWebQuerySupportRoutines
             ds.Tables.Add(dt)
 
             ds.Tables(0).TableName = "View"
-            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.ReadSchema)
+            ds.ReadXml(Page.Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"), XmlReadMode.InferSchema)
             For Each dr In ds.Tables(0).Rows
                 If ds.Tables(0).Columns.Contains("PrimaryKey") Then
                     If dr("Name").ToString = View Then
