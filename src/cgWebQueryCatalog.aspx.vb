@@ -165,9 +165,9 @@ Public Class cgWebQueryCatalog
         ds.WriteXml(Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"))
 
         If ddlViewList.SelectedItem.Text <> "New View" Then
-            Response.Redirect("cgQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & ddlViewList.SelectedItem.Text)
+            Response.Redirect("cgWebQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & ddlViewList.SelectedItem.Text)
         Else
-            Response.Redirect("cgQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & txtViewName.Text.Trim)
+            Response.Redirect("cgWebQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & txtViewName.Text.Trim)
         End If
 
     End Sub
@@ -208,9 +208,9 @@ Public Class cgWebQueryCatalog
         ds.WriteXml(Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"))
 
         If ddlViewList.SelectedItem.Text <> "New View" Then
-            Response.Redirect("cgQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & ddlViewList.SelectedItem.Text)
+            Response.Redirect("cgWebQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & ddlViewList.SelectedItem.Text)
         Else
-            Response.Redirect("cgQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & txtViewName.Text.Trim)
+            Response.Redirect("cgWebQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & txtViewName.Text.Trim)
         End If
 
     End Sub
@@ -229,7 +229,7 @@ Public Class cgWebQueryCatalog
 
         ' Overwrite the XML file.
         ds.WriteXml(Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"))
-        Response.Redirect("cgQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text)
+        Response.Redirect("cgWebQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text)
 
     End Sub
 End Class
