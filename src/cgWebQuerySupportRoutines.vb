@@ -207,8 +207,12 @@ Public Module cgWebQuerySupportRoutines
         Dim Command As IDbCommand = CType(Connection, IDbConnection).CreateCommand()
 
         Command.CommandText = SQL
-        Connection.Open()
-        dt.Load(Command.ExecuteReader(CommandBehavior.CloseConnection))
+        Try
+            Connection.Open()
+            dt.Load(Command.ExecuteReader())
+        Finally
+            Connection.Close()
+        End Try
 
         Return dt
     End Function
