@@ -131,6 +131,7 @@ Public Class cgWebQueryCatalog
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
         ' Save Custom View SQL to View XML file.
 
+        cgWebQuerySupportRoutines.cgQueryFromClause(Page, ddlViewList.SelectedItem.Text, False) ' Reads the View XML file afresh into Session("dsXML").
         Dim ds As DataSet = CType(Session("dsXML"), DataSet)
         Dim dr As DataRow
 
@@ -165,15 +166,16 @@ Public Class cgWebQueryCatalog
         ds.WriteXml(Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"))
 
         If ddlViewList.SelectedItem.Text <> "New View" Then
-            Response.Redirect("cgWebQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & ddlViewList.SelectedItem.Text)
+            Response.Redirect("cgWebQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & Server.UrlEncode(ddlViewList.SelectedItem.Text))
         Else
-            Response.Redirect("cgWebQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & txtViewName.Text.Trim)
+            Response.Redirect("cgWebQueryCatalog.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & Server.UrlEncode(txtViewName.Text.Trim))
         End If
 
     End Sub
 
     Private Sub btnSaveAndTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaveAndTest.Click
         ' Save and Test Custom View SQL.
+        cgWebQuerySupportRoutines.cgQueryFromClause(Page, ddlViewList.SelectedItem.Text, False) ' Reads the View XML file afresh into Session("dsXML").
         Dim ds As DataSet = CType(Session("dsXML"), DataSet)
         Dim dr As DataRow
 
@@ -208,15 +210,16 @@ Public Class cgWebQueryCatalog
         ds.WriteXml(Server.MapPath("") & "\" & ConfigurationSettings.AppSettings("cgQueryCustomViews"))
 
         If ddlViewList.SelectedItem.Text <> "New View" Then
-            Response.Redirect("cgWebQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & ddlViewList.SelectedItem.Text)
+            Response.Redirect("cgWebQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & Server.UrlEncode(ddlViewList.SelectedItem.Text))
         Else
-            Response.Redirect("cgWebQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & txtViewName.Text.Trim)
+            Response.Redirect("cgWebQuery.aspx?Database=" & ddlDatabaseList.SelectedItem.Text & "&View=" & Server.UrlEncode(txtViewName.Text.Trim))
         End If
 
     End Sub
 
     Private Sub btnDeleteView_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDeleteView.Click
         ' Remove View from the View XML file.
+        cgWebQuerySupportRoutines.cgQueryFromClause(Page, ddlViewList.SelectedItem.Text, False) ' Reads the View XML file afresh into Session("dsXML").
         Dim ds As DataSet = CType(Session("dsXML"), DataSet)
         Dim dr As DataRow
 

@@ -12,7 +12,8 @@ Imports System.Text.RegularExpressions
 ''' selected options, and __EVENTTARGET for the lists and links that post back.
 ''' </summary>
 Public Class Browser
-    Private ReadOnly Client As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New CookieContainer})
+    Private ReadOnly Cookies As New CookieContainer
+    Private ReadOnly Client As New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = Cookies})
     Private Address As New Uri("http://127.0.0.1:8080/")
     Public Html As String
     Public ContentType As String
@@ -23,6 +24,13 @@ Public Class Browser
         Location = Nothing
         Return Answer(Client.GetAsync(New Uri(Address, Path)).Result)
     End Function
+
+    Public Sub ForgetSession()
+        ' As when the session has expired: the next request starts a new one.
+        For Each Cookie As Cookie In Cookies.GetAllCookies()
+            Cookie.Expired = True
+        Next
+    End Sub
 
     Public Sub Choose(ByVal List As String, ByVal Text As String)
         Form(List) = Options(List).First(Function(o) o.Text = Text).Value

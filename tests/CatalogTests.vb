@@ -32,6 +32,12 @@ Public Class CatalogTests
         Page.Click("btnSave")
         Assert.Equal("/cgWebQueryCatalog.aspx?Database=Northwind&View=ProductStock", Page.Location)
         Assert.Equal("select ProductName from Products", New Browser().Open(Page.Location).Form("txtCustomView"))
+
+        Page = OpenView("ProductStock")
+        Page.ForgetSession()
+        Page.Form("txtCustomView") = "select ProductName, UnitPrice from Products"
+        Page.Click("btnSave")
+        Assert.Equal("select ProductName, UnitPrice from Products", New Browser().Open(Page.Location).Form("txtCustomView"))
     End Sub
 
     <Fact>
