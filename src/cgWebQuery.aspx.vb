@@ -492,7 +492,7 @@ Public Class cgWebQuery
                                         ErrorCheckFromToColumns = strColumnName & " has a non Numeric value in the FROM Column"
                                         Exit Function
                                     End If
-                                    If strFrom.IndexOfAny(".") > 0 Then
+                                    If strFrom.IndexOfAny(".") >= 0 Then
                                         ErrorCheckFromToColumns = strColumnName & " must have an integer value in the FROM Column"
                                         Exit Function
                                     End If
@@ -502,7 +502,7 @@ Public Class cgWebQuery
                                         ErrorCheckFromToColumns = strColumnName & " has a non Numeric value in the TO Column"
                                         Exit Function
                                     End If
-                                    If strTo.IndexOfAny(".") > 0 Then
+                                    If strTo.IndexOfAny(".") >= 0 Then
                                         ErrorCheckFromToColumns = strColumnName & " must have an integer value in the TO Column"
                                         Exit Function
                                     End If
@@ -769,7 +769,7 @@ Public Class cgWebQuery
                                 strPrimaryKey = strPrimaryKey.TrimEnd(New Char() {})       'Trailing
                                 strPrimaryKey = Left(strPrimaryKey, Len(strPrimaryKey) - 1)  'Formats the primary key to be passed for the query
                             End If
-                            Response.Redirect(cgQueryLink(Me.Page, ddlViewList.SelectedItem.Text) & ".aspx?PrimaryKey=" & strPrimaryKey) 'Redirects to the next page with the Primary Key
+                            Response.Redirect(cgQueryLink(Me.Page, ddlViewList.SelectedItem.Text) & ".aspx?PrimaryKey=" & Server.UrlEncode(strPrimaryKey)) 'Redirects to the next page with the Primary Key
                         End If
 
                     Else
@@ -782,7 +782,9 @@ Public Class cgWebQuery
 
 
         Catch ex As SqlException
+            WebMsgBox(Me.Page, ex.Message)
         Catch ex As Exception
+            WebMsgBox(Me.Page, ex.Message)
         Finally
             LoadSearchResults("FIRST")
         End Try
