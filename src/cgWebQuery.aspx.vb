@@ -380,6 +380,7 @@ Public Class cgWebQuery
 
         End Select
 
+        cgQueryCheckSingleSelect(strSql)
         da = New SqlDataAdapter(strSql, ConnectionSql)
 
         dtSchema = New DataTable
@@ -712,6 +713,7 @@ Public Class cgWebQuery
                     strSql = strSql & " WHERE " & WhereClause
                 End If
 
+                cgQueryCheckSingleSelect(strSql)
                 da = New SqlDataAdapter(strSql, ConnectionSql)
                 da.SelectCommand.CommandTimeout = 30
 
@@ -864,6 +866,7 @@ Public Class cgWebQuery
                     If Session("StartRecord") < 0 Then Session("StartRecord") = 0
             End Select
 
+            cgQueryCheckSingleSelect(strSql)
             LoadWebFormDataGrid( _
             strSql, _
             grdSearchResults, _
@@ -995,6 +998,7 @@ Public Class cgWebQuery
                 strSql = strSql & " WHERE " & WhereClause
             End If
 
+            cgQueryCheckSingleSelect(strSql)
             da = New SqlDataAdapter(strSql, ConnectionSql)
             Dscg = New DataSet
 

@@ -95,6 +95,17 @@ Public Module cgWebQuerySupportRoutines
         End If
     End Function
 
+    Public Sub cgQueryCheckSingleSelect(ByVal SQL As String)
+        ' Refuses SQL that is not a single SELECT statement, so that the text of a view runs only as the
+        ' query that it is put in.
+        Dim Errors As IList(Of ParseError)
+        Dim Script As TSqlScript = New TSql170Parser(True).Parse(New StringReader(SQL), Errors)
+        If Errors.Count > 0 OrElse Not (Script.Batches.Count = 1 AndAlso Script.Batches(0).Statements.Count = 1 _
+            AndAlso TypeOf Script.Batches(0).Statements(0) Is SelectStatement) Then
+            Throw New InvalidOperationException("A view must be a single SELECT query.")
+        End If
+    End Sub
+
     Public Function cgQueryLink(ByVal Page As Page, ByVal View As String) As String
         ' This function returns Link for selected data row.
 
