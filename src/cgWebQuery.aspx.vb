@@ -767,8 +767,8 @@ Public Class cgWebQuery
                                     strPrimaryKey = strPrimaryKey & dr.Item(key1).ToString & ","
                                 Next
                                 'this handles leading and trailing blanks
-                                strPrimaryKey = strPrimaryKey.TrimStart(New Char() {}) 'Leading
-                                strPrimaryKey = strPrimaryKey.TrimEnd(New Char() {})       'Trailing
+                                strPrimaryKey = strPrimaryKey.TrimStart() 'Leading
+                                strPrimaryKey = strPrimaryKey.TrimEnd()       'Trailing
                                 strPrimaryKey = Left(strPrimaryKey, Len(strPrimaryKey) - 1)  'Formats the primary key to be passed for the query
                             End If
                             Response.Redirect(cgQueryLink(Me.Page, ddlViewList.SelectedItem.Text) & ".aspx?PrimaryKey=" & Server.UrlEncode(strPrimaryKey)) 'Redirects to the next page with the Primary Key
@@ -877,7 +877,7 @@ Public Class cgWebQuery
             pageSize, _
             ConnectionSql)
 
-            Session("dt") = CType(grdSearchResults.DataSource, DataTable)
+            Session("dt") = grdSearchResults.DataSource
 
         Else
             'No Columns selected to retrieve
@@ -898,8 +898,8 @@ Public Class cgWebQuery
         'We use connection string to allow us to make use of a master connection
         Try
             Dim objDataSet As New DataSet
-            Dim objDataTable As New DataTable
-            Dim objDataColumn As New DataColumn
+            Dim objDataTable As DataTable
+            Dim objDataColumn As DataColumn
             Dim objDataAdapter As SqlDataAdapter
             Dim ButtonColumn As WebControls.ButtonColumn
             Dim BoundColumn As WebControls.BoundColumn

@@ -48,7 +48,7 @@ Public Module cgWebQuerySupportRoutines
         strViewList = strViewList & LastViewListEntry
 
 
-        Dim sViewList() As String = strViewList.Split(CType(",", Char))
+        Dim sViewList() As String = strViewList.Split(","c)
 
         ValueCol = New DataColumn
         ValueCol.ColumnName = "Value"
@@ -191,7 +191,7 @@ Public Module cgWebQuerySupportRoutines
         dt.Columns.Add("Text")
         dt.Columns.Add("Value")
         dt.Rows.Add("--System Help--", "")
-        For Each HelpFile In ConfigurationSettings.AppSettings("cgQuerySystemHelp").Split(CType(",", Char))
+        For Each HelpFile In ConfigurationSettings.AppSettings("cgQuerySystemHelp").Split(","c)
             dt.Rows.Add(Path.GetFileNameWithoutExtension(HelpFile), HelpFile)
         Next
 
