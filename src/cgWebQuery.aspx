@@ -14,7 +14,7 @@
   <tr>
     <td><asp:Label id="lblDatabase" runat="server">Database</asp:Label></td>
     <td><asp:DropDownList id="ddlDatabaseList" runat="server" AutoPostBack="True" /></td>
-    <td><asp:Label id="lblMaRecordsToReturn" runat="server">Max records to return</asp:Label>
+    <td><asp:Label id="lblMaxRecordsToReturn" runat="server">Max records to return</asp:Label>
         <asp:TextBox id="txtMaxRecordsToReturn" runat="server" Columns="6" /></td>
   </tr>
   <tr>

@@ -51,7 +51,7 @@ Public Class cgWebQuery
     Protected WithEvents lnkNext As System.Web.UI.WebControls.LinkButton
     Protected WithEvents btnSubmitCustomView As System.Web.UI.WebControls.Button
     Protected WithEvents hl_Help As System.Web.UI.WebControls.HyperLink
-    Protected WithEvents lblMaRecordsToReturn As System.Web.UI.WebControls.Label
+    Protected WithEvents lblMaxRecordsToReturn As System.Web.UI.WebControls.Label
     Protected WithEvents txtMaxRecordsToReturn As System.Web.UI.WebControls.TextBox
     Protected WithEvents txtCustomView As System.Web.UI.WebControls.TextBox
 
@@ -550,7 +550,7 @@ Public Class cgWebQuery
     Private Function ColumnsToShowInSearchResultsDataGrid() As String
 
         Dim item As DataGridItem
-        Dim ErrorMessageConcatenated As String = ""
+        Dim ColumnNamesConcatenated As String = ""
 
         ColumnsToShowInSearchResultsDataGrid = ""
 
@@ -568,7 +568,7 @@ Public Class cgWebQuery
                         End If
                     Next
                     If CType(item.FindControl("chkIncludeInReport"), CheckBox).Checked = True Then
-                        ErrorMessageConcatenated = ErrorMessageConcatenated & CType(item.FindControl("DataColumnName"), Label).Text & ","
+                        ColumnNamesConcatenated = ColumnNamesConcatenated & CType(item.FindControl("DataColumnName"), Label).Text & ","
 
                         If CType(item.FindControl("From"), TextBox).Text <> "" And _
                             CType(item.FindControl("To"), TextBox).Text.Trim = "" Then
@@ -586,8 +586,8 @@ Public Class cgWebQuery
 
             Next
 
-            If ErrorMessageConcatenated.Trim <> "" Then
-                ColumnsToShowInSearchResultsDataGrid = Left(ErrorMessageConcatenated, ErrorMessageConcatenated.Length - 1)
+            If ColumnNamesConcatenated.Trim <> "" Then
+                ColumnsToShowInSearchResultsDataGrid = Left(ColumnNamesConcatenated, ColumnNamesConcatenated.Length - 1)
             End If
 
             Return ColumnsToShowInSearchResultsDataGrid

@@ -109,7 +109,7 @@ Public Module cgWebQuerySupportRoutines
     Public Function cgQueryLink(ByVal Page As Page, ByVal View As String) As String
         ' This function returns Link for selected data row.
 
-        Dim PK As String = ""
+        Dim Link As String = ""
         Dim dr As DataRow
         Dim ds As DataSet
         Dim dt As DataTable
@@ -125,12 +125,12 @@ Public Module cgWebQuerySupportRoutines
             For Each dr In ds.Tables(0).Rows
                 If ds.Tables(0).Columns.Contains("Link") Then
                     If dr("Name").ToString = View Then
-                        PK = dr("Link").ToString
+                        Link = dr("Link").ToString
                     End If
                 End If
             Next
 
-            Return PK
+            Return Link
 
         Else
         End If
